@@ -63,3 +63,12 @@ Module Support
         End While
     End Sub
 End Module
+
+Module Logs
+    ''' <summary>The log file as it stands, read while the laser threads may still write to it.</summary>
+    Public Function LogText() As String
+        Using reader As New IO.StreamReader(New IO.FileStream(Logger.LogFile, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite))
+            Return reader.ReadToEnd()
+        End Using
+    End Function
+End Module

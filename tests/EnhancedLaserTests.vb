@@ -1,0 +1,45 @@
+Imports System.Threading
+Imports ExLaserDLL
+
+''' <summary>
+''' The enhanced card through GamENHLaser's own calls, since HardwareLaser keeps the standard card
+''' for the whole run.
+''' </summary>
+Public Class EnhancedLaserTests
+    <Fact>
+    Public Sub EnhancedCardWarmsFiresAndMeasures()
+        UseTestDatabase()
+        ExLaser.Power = True
+        ExLaser.WarmupStep = 10
+        ExLaser.Energy = 4.75
+        Dim laser = GamENHLaser.GetInstance()
+        Dim ended As New ManualResetEventSlim, started As New ManualResetEventSlim, stopped As New ManualResetEventSlim
+        AddHandler laser.WarmupEnd, Sub() ended.Set()
+        AddHandler laser.LaserStarted, Sub() started.Set()
+        AddHandler laser.LaserStoped, Sub() stopped.Set()
+        laser.ClassReLoad()
+        Assert.True(laser.LaserPowerStatus())
+        laser.ReInitLaser()
+        Assert.False(laser.LaserIsThyStandBy())
+        laser.StartWarmUp()
+        Assert.True(ended.Wait(60000))
+        Assert.True(laser.LaserIsThyStandBy())
+        Assert.Equal(0, laser.WarmingTimeLeft())
+
+        laser.LaserStart()
+        Assert.True(started.Wait(30000))
+        Assert.True(laser.IsRunningReady())
+        Assert.False(laser.LaserIsThyStandBy())
+        Assert.Equal(4.75F, laser.MeasuredEnergy())
+        laser.EnableBlower()
+        Assert.Equal(2000, laser.BlowerRepRate())
+        laser.DisableBlower()
+        Assert.Equal(0, laser.BlowerRepRate())
+
+        laser.LaserStop()
+        Assert.True(stopped.Wait(30000))
+        WaitFor(Function() laser.LaserIsThyStandBy())
+        Assert.False(laser.IsRunningReady())
+        laser.ClassExit()
+    End Sub
+End Class
