@@ -42,4 +42,23 @@ Public Class EnhancedLaserTests
         Assert.False(laser.IsRunningReady())
         laser.ClassExit()
     End Sub
+
+    <Fact>
+    Public Sub EnhancedExchangeRefillsToItsDefault()
+        UseTestDatabase()
+        ExLaser.Pressure = 4120
+        ExLaser.PumpRate = 1000
+        ExLaser.FillRate = 150
+        ForgetSettings("EnhLaserDefaultPress", "PartialGasExchangeMinVal")
+        Dim laser = GamENHLaser.GetInstance()
+        Dim ended As New ManualResetEventSlim
+        AddHandler laser.GasExchangeStatus, Sub(type, message) If type = -1 Then ended.Set()
+        laser.ClassReLoad()
+        Dim done = Answer("OK", 300)
+        laser.SinglePartialGasExchange()
+        Assert.Equal("Gas Exchange Done", done.Result)
+        Assert.True(ended.Wait(30000))
+        Assert.InRange(laser.LaserPressure(), 4120, 4160)
+        Assert.Equal("4120", New WindowsRegEdit().REG_GetValue("LaserSource", "EnhLaserDefaultPress"))
+    End Sub
 End Class

@@ -17,7 +17,7 @@ Public Class LaserTests
         Get
             SyncLock Registry
                 If Instance Is Nothing Then
-                    My.Computer.Registry.CurrentUser.OpenSubKey("GEMScriptor\LaserSource", True)?.DeleteValue("LaserType", False)
+                    ForgetSettings("LaserType")
                     ExLaser.Supply12V = 11.87
                     ExLaser.Temperature = 23.4
                     ExLaser.ThyratronVoltage = 6.25
@@ -36,9 +36,7 @@ Public Class LaserTests
         ExLaser.PumpRate = 1000
         ExLaser.FillRate = 150
         ExLaser.WarmupStep = 10
-        Registry.REG_WriteKey("LaserSource", "StdLaserDefaultPress", "3950")
-        Registry.REG_WriteKey("LaserSource", "PartialGasExchangeMinVal", "1600")
-        Registry.REG_WriteKey("LaserSource", "TotalGasExchangeMinVal", "40")
+        ForgetSettings("StdLaserDefaultPress", "PartialGasExchangeMinVal", "TotalGasExchangeMinVal")
         AddHandler Laser.GasExchangeStatus, AddressOf OnStatus
     End Sub
 
@@ -159,6 +157,8 @@ Public Class LaserTests
         Assert.Equal(5.9, Laser.LaserThyVoltage())
         Assert.Equal(11.6, Laser.Laser12VTest())
         Assert.Equal(-100, Laser.BlowerRepRate())
+        ExLaser.Energy = 3.3
+        Assert.Equal(3.3F, Laser.MeasuredEnergy())
     End Sub
 
     <Fact>
@@ -189,8 +189,10 @@ Public Class LaserTests
     End Sub
 
     <Fact>
-    Public Sub SinglePartialGasExchangeRefills()
+    Public Sub SinglePartialGasExchangeRefillsToTheDefaults()
         RunsToItsEnd(AddressOf Laser.SinglePartialGasExchange, 1, "Gas Exchange Done", "Gas Single Partial Exchange end")
+        Assert.Equal("3950", Registry.REG_GetValue("LaserSource", "StdLaserDefaultPress"))
+        Assert.Equal("1600", Registry.REG_GetValue("LaserSource", "PartialGasExchangeMinVal"))
     End Sub
 
     <Fact>

@@ -19,6 +19,15 @@ Module Support
         My.Computer.Registry.SetValue(Settings, "dbname", "gsoctopus")
     End Sub
 
+    ''' <summary>Removes LaserSource settings, as on a new install.</summary>
+    Public Sub ForgetSettings(ParamArray names() As String)
+        Using key = My.Computer.Registry.CurrentUser.CreateSubKey("GEMScriptor\LaserSource")
+            For Each name In names
+                key.DeleteValue(name, False)
+            Next
+        End Using
+    End Sub
+
     Public Function Scalar(ByVal sql As String, ParamArray values() As Object) As Object
         Using connection As New MySqlConnection("Server=localhost;User ID=octopus;Password=octopus;Database=gsoctopus")
             connection.Open()

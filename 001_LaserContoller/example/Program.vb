@@ -16,6 +16,7 @@ Module Program
         Console.WriteLine("Temperature: " & laser.LaserTemperature() & " °C")
         Console.WriteLine("Thyratron: " & laser.LaserThyVoltage() & " V")
         Console.WriteLine("12 V supply: " & laser.Laser12VTest() & " V")
+        Console.WriteLine("Energy: " & laser.MeasuredEnergy() & " mJ")
         Console.WriteLine("Fans: " & laser.FanStatus())
         laser.StopLaser()
         WaitFor(Function() Not laser.IsLaserRunningReady())

@@ -803,7 +803,7 @@ Public Class GamENHLaser
 
             Dim SetedPartialGasExchangeMinVal As Integer = 1600
             '''''''Declaration des functions'''''
-            If Registry.REG_GetValue("LaserSource", "EnhLaserDefaultPress") Is Nothing Then
+            If Registry.REG_GetValue("LaserSource", "EnhLaserDefaultPress") = "" Then
                 Registry.REG_WriteKey("LaserSource", "EnhLaserDefaultPress", (SetedLaserDefaultPress).ToString)
             Else
                 Dim SecurityActived As Boolean = True
@@ -827,7 +827,7 @@ Public Class GamENHLaser
 
                 End If
             End If
-            If Registry.REG_GetValue("LaserSource", "PartialGasExchangeMinVal") Is Nothing Then
+            If Registry.REG_GetValue("LaserSource", "PartialGasExchangeMinVal") = "" Then
                 Registry.REG_WriteKey("LaserSource", "PartialGasExchangeMinVal", (SetedPartialGasExchangeMinVal).ToString)
             Else
                 ' The minimum must not exceed the refill target; an equal value passes.
@@ -1094,7 +1094,7 @@ Public Class GamENHLaser
 
         Dim SetedPartialGasExchangeMinVal As Integer = 1600
         '''''''Declaration des functions'''''
-        If Registry.REG_GetValue("LaserSource", "EnhLaserDefaultPress") Is Nothing Then
+        If Registry.REG_GetValue("LaserSource", "EnhLaserDefaultPress") = "" Then
             Registry.REG_WriteKey("LaserSource", "EnhLaserDefaultPress", (SetedLaserDefaultPress).ToString)
         Else
             Dim SecurityActived As Boolean = True
@@ -1114,7 +1114,7 @@ Public Class GamENHLaser
             End If
         End If
 
-        If Registry.REG_GetValue("LaserSource", "PartialGasExchangeMinVal") Is Nothing Then
+        If Registry.REG_GetValue("LaserSource", "PartialGasExchangeMinVal") = "" Then
             Registry.REG_WriteKey("LaserSource", "PartialGasExchangeMinVal", (SetedPartialGasExchangeMinVal).ToString)
         Else
             If Val(Registry.REG_GetValue("LaserSource", "PartialGasExchangeMinVal")) > SetedLaserDefaultPress Then 'if it is laser 5 4640
@@ -1332,7 +1332,7 @@ Public Class GamENHLaser
         ' exchanges, and reads its own registry key.
         Dim SetedTotalGasExchangeMinVal As Integer = 40
         '''''''Declaration des functions''''''''''''
-        If Registry.REG_GetValue("LaserSource", "EnhLaserDefaultPress") Is Nothing Then
+        If Registry.REG_GetValue("LaserSource", "EnhLaserDefaultPress") = "" Then
             Registry.REG_WriteKey("LaserSource", "EnhLaserDefaultPress", (SetedLaserDefaultPress).ToString)
         Else
             Dim SecurityActived As Boolean = True
@@ -1350,7 +1350,7 @@ Public Class GamENHLaser
 
             End If
         End If
-        If Registry.REG_GetValue("LaserSource", "TotalGasExchangeMinVal") Is Nothing Then
+        If Registry.REG_GetValue("LaserSource", "TotalGasExchangeMinVal") = "" Then
             Registry.REG_WriteKey("LaserSource", "TotalGasExchangeMinVal", (SetedTotalGasExchangeMinVal).ToString)
         Else
             If Val(Registry.REG_GetValue("LaserSource", "TotalGasExchangeMinVal")) > SetedLaserDefaultPress Then 'if it is laser 5 4640

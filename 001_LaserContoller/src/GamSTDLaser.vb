@@ -755,7 +755,7 @@ Public Class GamSTDLaser
 
             ' A missing setting is written back with the default, and that default is used for
             ' this cycle.
-            If Registry.REG_GetValue("LaserSource", "StdLaserDefaultPress", "") Is Nothing Then
+            If Registry.REG_GetValue("LaserSource", "StdLaserDefaultPress", "") = "" Then
                 Registry.REG_WriteKey("LaserSource", "StdLaserDefaultPress", refillTorrs.ToString)
             Else
 
@@ -792,7 +792,7 @@ Public Class GamSTDLaser
 
             End If
 
-            If Registry.REG_GetValue("LaserSource", "PartialGasExchangeMinVal", "") Is Nothing Then
+            If Registry.REG_GetValue("LaserSource", "PartialGasExchangeMinVal", "") = "" Then
                 Registry.REG_WriteKey("LaserSource", "PartialGasExchangeMinVal", minimalpressure.ToString)
             Else
                 If Val(Registry.REG_GetValue("LaserSource", "PartialGasExchangeMinVal", "")) > refillTorrs Then
@@ -1133,7 +1133,7 @@ Public Class GamSTDLaser
         refillTorrs = 3950
         minimalpressure = 1600
 
-        If Registry.REG_GetValue("LaserSource", "StdLaserDefaultPress", "") Is Nothing Then
+        If Registry.REG_GetValue("LaserSource", "StdLaserDefaultPress", "") = "" Then
             Registry.REG_WriteKey("LaserSource", "StdLaserDefaultPress", refillTorrs.ToString)
         Else
 
@@ -1161,7 +1161,7 @@ Public Class GamSTDLaser
 
         End If
 
-        If Registry.REG_GetValue("LaserSource", "PartialGasExchangeMinVal", "") Is Nothing Then
+        If Registry.REG_GetValue("LaserSource", "PartialGasExchangeMinVal", "") = "" Then
             Registry.REG_WriteKey("LaserSource", "PartialGasExchangeMinVal", minimalpressure.ToString)
         Else
             If Val(Registry.REG_GetValue("LaserSource", "PartialGasExchangeMinVal", "")) > refillTorrs Then
@@ -1446,7 +1446,7 @@ Public Class GamSTDLaser
         refillTorrs = 3950
         minimalpressure = 40
 
-        If Registry.REG_GetValue("LaserSource", "StdLaserDefaultPress", "") Is Nothing Then
+        If Registry.REG_GetValue("LaserSource", "StdLaserDefaultPress", "") = "" Then
             Registry.REG_WriteKey("LaserSource", "StdLaserDefaultPress", refillTorrs.ToString)
         Else
 
@@ -1474,7 +1474,7 @@ Public Class GamSTDLaser
 
         End If
 
-        If Registry.REG_GetValue("LaserSource", "TotalGasExchangeMinVal", "") Is Nothing Then
+        If Registry.REG_GetValue("LaserSource", "TotalGasExchangeMinVal", "") = "" Then
             Registry.REG_WriteKey("LaserSource", "TotalGasExchangeMinVal", minimalpressure.ToString)
         Else
             If Val(Registry.REG_GetValue("LaserSource", "TotalGasExchangeMinVal", "")) > refillTorrs Then

@@ -361,7 +361,7 @@ Public Class HardwareLaser
     Public Function MeasuredEnergy() As Single
 
         If LASERREF = "STD" Then
-            MasuredEnergyVal = GamENHLaser.GetInstance.MeasuredEnergy()
+            MasuredEnergyVal = GamSTDLaser.GetInstance.MeasuredEnergy()
         ElseIf LASERREF = "ENH" Then
             MasuredEnergyVal = GamENHLaser.GetInstance.MeasuredEnergy()
         Else
