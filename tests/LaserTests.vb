@@ -218,6 +218,7 @@ Public Class LaserTests
             Thread.Sleep(300)
             exchange.Item3()
             Assert.Equal((-1, ""), Statuses.Last())
+            Assert.False(Laser.GasExchangeRunning())
             Dim pressure = Laser.LaserPressure()
             Assert.True(pressure < 3950)
             Thread.Sleep(1500)

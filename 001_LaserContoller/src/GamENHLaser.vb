@@ -1053,6 +1053,7 @@ Public Class GamENHLaser
         EX5.AllClose()
         If gasthreepartialexchangetrd.IsAlive Then
             gasthreepartialexchangetrd.Abort()
+            gasexchanging = False
         End If
         EX5.AllClose()
         RaiseEvent GasExchangeStatus(-1, "")
@@ -1313,6 +1314,7 @@ Public Class GamENHLaser
         EX5.AllClose()
         If gassinglepartialexchangetrd.IsAlive Then
             gassinglepartialexchangetrd.Abort()
+            gasexchanging = False
         End If
         EX5.AllClose()
         RaiseEvent GasExchangeStatus(-1, "")
@@ -1532,6 +1534,7 @@ Public Class GamENHLaser
         EX5.AllClose()
         If gasautorefilltrd.IsAlive Then
             gasautorefilltrd.Abort()
+            gasexchanging = False
         End If
 
         EX5.AllClose()
@@ -1543,8 +1546,8 @@ Public Class GamENHLaser
 
 #Region "Gas exchange running state checker"
     ''' <summary>
-    ''' Shared by every gas operation. It is set before each worker starts, and workers clear it
-    ''' when they finish or abort themselves.
+    ''' Shared by every gas operation. It is set before each worker starts, and cleared when a
+    ''' worker finishes or aborts itself, or when a stop or abort method ends it.
     ''' </summary>
     Dim gasexchanging As Object = False
     Public Function gazexchangerunning() As Boolean

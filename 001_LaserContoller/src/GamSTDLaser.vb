@@ -1081,6 +1081,7 @@ Public Class GamSTDLaser
         EX5.AllClose()
         If gasthreepartialexchangetrd.IsAlive Then
             gasthreepartialexchangetrd.Abort()
+            gasexchanging = False
         End If
         EX5.AllClose()
         RaiseEvent GasExchangeStatus(-1, "")
@@ -1420,6 +1421,7 @@ Public Class GamSTDLaser
         EX5.AllClose()
         If gassinglepartialexchangetrd.IsAlive Then
             gassinglepartialexchangetrd.Abort()
+            gasexchanging = False
         End If
         EX5.AllClose()
         RaiseEvent GasExchangeStatus(-1, "")
@@ -1697,6 +1699,7 @@ Public Class GamSTDLaser
         EX5.AllClose()
         If gasautorefilltrd.IsAlive Then
             gasautorefilltrd.Abort()
+            gasexchanging = False
         End If
         EX5.AllClose()
         RaiseEvent GasExchangeStatus(-1, "")
