@@ -54,8 +54,11 @@ Public Class EnhancedLaserTests
         Dim ended As New ManualResetEventSlim
         AddHandler laser.GasExchangeStatus, Sub(type, message) If type = -1 Then ended.Set()
         laser.ClassReLoad()
-        Dim done = Answer("OK", 300)
+        Dim busy = Answer("OK", 10)
         laser.SinglePartialGasExchange()
+        laser.SinglePartialGasExchange()
+        Assert.Equal("Single Partial Gas Exchange is renning, pease wait for finish", busy.Result)
+        Dim done = Answer("OK", 300)
         Assert.Equal("Gas Exchange Done", done.Result)
         Assert.True(ended.Wait(30000))
         Assert.InRange(laser.LaserPressure(), 4120, 4160)

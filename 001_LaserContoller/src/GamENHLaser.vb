@@ -769,8 +769,8 @@ Public Class GamENHLaser
         ' Running" and "Laser Stopped" messages and the end of LaserRun.
         If Not IsRunningReady() Then
 
-            gasthreepartialexchangetrd = New Threading.Thread(AddressOf Me.gasthreepartialexchange)
-            If Not gasthreepartialexchangetrd.IsAlive Then
+            If gasthreepartialexchangetrd Is Nothing OrElse Not gasthreepartialexchangetrd.IsAlive Then
+                gasthreepartialexchangetrd = New Threading.Thread(AddressOf Me.gasthreepartialexchange)
                 gasthreepartialexchangetrd.IsBackground = True
                 gasexchanging = True
                 gasthreepartialexchangetrd.Start()
@@ -1067,9 +1067,8 @@ Public Class GamENHLaser
     Public Sub SinglePartialGasExchange()
         If Not IsRunningReady() Then
 
-            gassinglepartialexchangetrd = New Threading.Thread(AddressOf Me.gassinglepartialexchange)
-
-            If Not gassinglepartialexchangetrd.IsAlive Then
+            If gassinglepartialexchangetrd Is Nothing OrElse Not gassinglepartialexchangetrd.IsAlive Then
+                gassinglepartialexchangetrd = New Threading.Thread(AddressOf Me.gassinglepartialexchange)
                 gassinglepartialexchangetrd.IsBackground = True
                 gasexchanging = True
                 gassinglepartialexchangetrd.Start()
@@ -1559,8 +1558,8 @@ Public Class GamENHLaser
     Public Sub TotalGasExchange()
         If Not IsRunningReady() Then
 
-            gasautorefilltrd = New Threading.Thread(AddressOf Me.gasautorefillfn)
-            If Not gasautorefilltrd.IsAlive Then
+            If gasautorefilltrd Is Nothing OrElse Not gasautorefilltrd.IsAlive Then
+                gasautorefilltrd = New Threading.Thread(AddressOf Me.gasautorefillfn)
                 gasautorefilltrd.IsBackground = True
                 gasexchanging = True
                 gasautorefilltrd.Start()
@@ -1642,8 +1641,8 @@ Public Class GamENHLaser
     Public Sub StartPumpOutGas(ByVal PressureTorrs As Integer)
         If Not IsRunningReady() Then
 
-            pumpoutgastotrd = New Threading.Thread(AddressOf pumpoutgasto)
-            If Not pumpoutgastotrd.IsAlive Then
+            If pumpoutgastotrd Is Nothing OrElse Not pumpoutgastotrd.IsAlive Then
+                pumpoutgastotrd = New Threading.Thread(AddressOf pumpoutgasto)
                 pumpoutgastotrd.IsBackground = True
                 gasexchanging = True
                 pumpoutgastotrd.Start(PressureTorrs)
@@ -1777,8 +1776,8 @@ Public Class GamENHLaser
 
     Public Sub StartFillGas(ByVal PressureTorrs As Integer)
         If Not IsRunningReady() Then
-            fillgastotrd = New Threading.Thread(AddressOf fillgasto)
-            If Not fillgastotrd.IsAlive Then
+            If fillgastotrd Is Nothing OrElse Not fillgastotrd.IsAlive Then
+                fillgastotrd = New Threading.Thread(AddressOf fillgasto)
                 fillgastotrd.IsBackground = True
                 gasexchanging = True
                 fillgastotrd.Start(PressureTorrs)

@@ -697,8 +697,9 @@ Public Class GamSTDLaser
 #Region "StartGasExchange"
 
     ''' <summary>
-    ''' Each start replaces the matching field, so the stop methods act only on the most recent
-    ''' thread. A start must have happened first; otherwise the field is Nothing.
+    ''' A start is refused while the matching thread is alive; otherwise it replaces the field, so
+    ''' the stop methods act only on the most recent thread. A start must have happened first;
+    ''' otherwise the field is Nothing.
     ''' </summary>
     Private gasthreepartialexchangetrd, gassinglepartialexchangetrd, gasautorefilltrd As Thread
     Private gasexchanging = False
@@ -714,9 +715,8 @@ Public Class GamSTDLaser
 
         If Not IsRunningReady() Then
 
-            gasthreepartialexchangetrd = New Threading.Thread(AddressOf gasthreepartialexchange)
-
-            If Not gasthreepartialexchangetrd.IsAlive Then
+            If gasthreepartialexchangetrd Is Nothing OrElse Not gasthreepartialexchangetrd.IsAlive Then
+                gasthreepartialexchangetrd = New Threading.Thread(AddressOf gasthreepartialexchange)
 
                 gasthreepartialexchangetrd.IsBackground = True
                 gasexchanging = True
@@ -1095,9 +1095,8 @@ Public Class GamSTDLaser
 
         If Not IsRunningReady() Then
 
-            gassinglepartialexchangetrd = New Threading.Thread(AddressOf gassinglepartialexchange)
-
-            If Not gassinglepartialexchangetrd.IsAlive Then
+            If gassinglepartialexchangetrd Is Nothing OrElse Not gassinglepartialexchangetrd.IsAlive Then
+                gassinglepartialexchangetrd = New Threading.Thread(AddressOf gassinglepartialexchange)
 
                 gassinglepartialexchangetrd.IsBackground = True
                 gasexchanging = True
@@ -1718,9 +1717,8 @@ Public Class GamSTDLaser
 
         If Not IsRunningReady() Then
 
-            gasautorefilltrd = New Threading.Thread(AddressOf gasautorefillfn)
-
-            If Not gasautorefilltrd.IsAlive Then
+            If gasautorefilltrd Is Nothing OrElse Not gasautorefilltrd.IsAlive Then
+                gasautorefilltrd = New Threading.Thread(AddressOf gasautorefillfn)
 
                 gasautorefilltrd.IsBackground = True
                 gasexchanging = True
@@ -1756,9 +1754,8 @@ Public Class GamSTDLaser
 
         If Not IsRunningReady() Then
 
-            pumpoutgastotrd = New Threading.Thread(AddressOf pumpoutgasto)
-
-            If Not pumpoutgastotrd.IsAlive Then
+            If pumpoutgastotrd Is Nothing OrElse Not pumpoutgastotrd.IsAlive Then
+                pumpoutgastotrd = New Threading.Thread(AddressOf pumpoutgasto)
 
                 pumpoutgastotrd.IsBackground = True
                 gasexchanging = True
@@ -1845,9 +1842,8 @@ Public Class GamSTDLaser
 
         If Not IsRunningReady() Then
 
-            fillgastotrd = New Threading.Thread(AddressOf fillgasto)
-
-            If Not fillgastotrd.IsAlive Then
+            If fillgastotrd Is Nothing OrElse Not fillgastotrd.IsAlive Then
+                fillgastotrd = New Threading.Thread(AddressOf fillgasto)
 
                 fillgastotrd.IsBackground = True
                 gasexchanging = True
