@@ -26,8 +26,11 @@ Public Class EnhancedLaserTests
         Assert.True(laser.LaserIsThyStandBy())
         Assert.Equal(0, laser.WarmingTimeLeft())
 
+        Dim registry As New WindowsRegEdit
+        registry.REG_WriteKey("Marking", "PulseDistance", "")
         laser.LaserStart()
         Assert.True(started.Wait(30000))
+        registry.REG_WriteKey("Marking", "PulseDistance", "0.8")
         Assert.True(laser.IsRunningReady())
         Assert.False(laser.LaserIsThyStandBy())
         Assert.Equal(4.75F, laser.MeasuredEnergy())

@@ -454,8 +454,8 @@ Public Class GamENHLaser
 
         logs.Debug("Starting Laser.")
 
-        Dim MarkingSpeed As Double
-        Dim PulseDistance As Double
+        Dim MarkingSpeed As Double = 160
+        Dim PulseDistance As Double = 0.8
         Try
             MarkingSpeed = 1000 * Convert.ToDouble(Registry.REG_GetValue("Marking", "MarkingSpeed", "0.16", True))
             logs.Debug("MarkingSpeed " & CStr(MarkingSpeed / 1000).ToString())

@@ -454,8 +454,8 @@ Public Class GamSTDLaser
     Private Sub StartLaserRun()
         EnableCoolingFan()
         logs.Debug("Starting Laser.")
-        Dim newSpeed As Double
-        Dim PulseDistance As Double
+        Dim newSpeed As Double = 160
+        Dim PulseDistance As Double = 0.8
 
         Try
             newSpeed = 1000 * Convert.ToDouble(Registry.REG_GetValue("Marking", "MarkingSpeed", "0.16", True))
@@ -469,8 +469,7 @@ Public Class GamSTDLaser
         logs.Debug("High Voltage " + EX5.VoltSet.ToString())
 
         ' Repetition rate = speed * 1000 / pulse distance, rounded half to even. With the
-        ' defaults: 0.16 * 1000 / 0.8 = 200. If a registry read threw, PulseDistance is still 0
-        ' and the quotient is NaN or Infinity.
+        ' defaults: 0.16 * 1000 / 0.8 = 200. A value that can't be read keeps its default.
         EX5.RepRate = Math.Round(newSpeed / PulseDistance)
         EX5.MaxNum = 1000000000
         Registry.REG_WriteKey("LaserSource", "EX5BlowerStatus", "3")
