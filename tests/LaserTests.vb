@@ -62,7 +62,7 @@ Public Class LaserTests
         Assert.Equal("STD", Registry.REG_GetValue("LaserSource", "LaserType"))
         Dim log = LogText()
         Assert.Contains("12 Volts supply: 11.87 Volts", log)
-        Assert.Contains("Pressure:3950 Torrs (2962 mbars)", log)
+        Assert.Contains("Pressure:3950 Torrs (5266 mbars)", log)
         Assert.Contains("Laser temperature:23.4 °C (74°F)", log)
         Assert.Contains("Thyratron voltage:6.25 Volts", log)
         For Each row In {("measured12vsupply", "11.87"), ("measuredcavitypressure", "3950"), ("measuredlasertemperature", "23.4"), ("measuredthyratronvoltage", "6.25")}

@@ -217,7 +217,7 @@ Public Class GamENHLaser
             logs.Debug("12 Volts supply: " & Math.Round(Laser12VTest(), 2) & " Volts")
             DBLog.TwelveVoltsSupply(Math.Round(Laser12VTest(), 2).ToString)
 
-            logs.Debug("Pressure:" & Convert.ToInt16(LaserPressure) & " Torrs" & " (" & Convert.ToInt16(LaserPressure() * 0.75) & " mbars)")
+            logs.Debug("Pressure:" & Convert.ToInt16(LaserPressure) & " Torrs" & " (" & Convert.ToInt16(LaserPressure() * 1.33322) & " mbars)")
             DBLog.CavityPressure(Convert.ToInt16(LaserPressure).ToString)
             logs.Debug("Laser temperature:" & Format(Convert.ToDecimal(LaserTemperature), "##.0") & " °C (" & Format(Convert.ToDecimal((LaserTemperature * 9 / 5) + 32), "##") & "°F)") 'F=C*(9/5)+32
             DBLog.LaserTemperature(Format(Convert.ToDecimal(LaserTemperature), "##.0"))
@@ -892,12 +892,12 @@ Public Class GamENHLaser
                     Next
                     EX5.AllClose()
                 Else
-                    PumopoutTimeout = 0
+                    PumopoutTimeout = -1
                 End If
 
             End If
             ' A second, separate offer, asked again whenever pressure is still above the minimum
-            ' after the first one.
+            ' after a Yes to the first one; a No set PumopoutTimeout to -1.
             If 0 <= PumopoutTimeout And LaserPressure() > SetedPartialGasExchangeMinVal Then
                 EX5.AllClose()
                 logs.Debug("Pressure is above 1600 suggest pumpout for more 15 sec", 1)
@@ -1172,7 +1172,7 @@ Public Class GamENHLaser
                 Next
                 EX5.AllClose()
             Else
-                PumopoutTimeout = 0
+                PumopoutTimeout = -1
             End If
 
         End If

@@ -220,7 +220,7 @@ Public Class GamSTDLaser
             DBLog.TwelveVoltsSupply(Math.Round(Laser12VTest(), 2).ToString)
             ' Convert.ToInt16 rounds half to even and throws OverflowException above 32767. That
             ' ends the readings, and the Catch below logs it.
-            logs.Debug("Pressure:" & Convert.ToInt16(LaserPressure()) & " Torrs (" & Convert.ToInt16(LaserPressure() * 0.75) & " mbars)")
+            logs.Debug("Pressure:" & Convert.ToInt16(LaserPressure()) & " Torrs (" & Convert.ToInt16(LaserPressure() * 1.33322) & " mbars)")
             DBLog.CavityPressure(Convert.ToInt16(LaserPressure()).ToString)
             ' "##.0" drops a leading zero, e.g. 0.5 prints as ".5". Fahrenheit = C * 9/5 + 32,
             ' e.g. 25 gives 77.
@@ -849,7 +849,7 @@ Public Class GamSTDLaser
 
             ' The loop leaves timeout at 0 or above, so whether the user is asked depends only on
             ' the pressure still being above the minimum. Up to two extra pump-outs are offered,
-            ' one per prompt.
+            ' one per prompt; a No sets timeout to -1, which skips the second prompt.
             If timeout >= 0 And LaserPressure() > minimalpressure Then
                 EX5.AllClose()
                 logs.Debug("Pressure is above " & minimalpressure.ToString & " suggest pumpout for more 15 sec", 1)
@@ -875,7 +875,7 @@ Public Class GamSTDLaser
                     EX5.AllClose()
                 Else
 
-                    timeout = 0
+                    timeout = -1
 
                 End If
 
@@ -1233,7 +1233,7 @@ Public Class GamSTDLaser
                 EX5.AllClose()
             Else
 
-                timeout = 0
+                timeout = -1
 
             End If
 
