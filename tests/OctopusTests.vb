@@ -12,10 +12,13 @@ Public Class OctopusTests
     Public Sub QueryBuilderRecordsValuesUnchanged()
         Dim value = "O'Neil\x " & Guid.NewGuid().ToString()
         Dim builder As New QueryBuilder
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("th-TH")
         builder.CavityPressure(value)
         builder.AutoMeasuredEnergy(value, "detail " & value, "3", "21.5", "op")
+        Threading.Thread.CurrentThread.CurrentCulture = culture
 
-        Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM measuredcavitypressure WHERE NewValue = @p0 AND ShotsCounts = ''", value))
+        Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM measuredcavitypressure WHERE NewValue = @p0 AND ShotsCounts = '' AND YEAR(LogDateTime) = @p1", value, DateTime.Now.Year))
         Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM measuredenergy e JOIN measuredenergyautodetail d ON d.LogDateTime = e.LogDateTime WHERE e.NewValue = @p0 AND e.PgrCount = '3' AND d.NewValue = @p1", value, "detail " & value))
     End Sub
 

@@ -5,7 +5,7 @@ Public Class QueryBuilder
     Private Function TimeNow() As String
         ' A 24-hour, zero-padded local time in the literal form MySQL DATETIME accepts, e.g.
         ' 14:05:09 after the date.
-        Dim vdate = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")
+        Dim vdate = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
         Return vdate
     End Function
     Private Function RegTotalPulseCount() As String
