@@ -55,12 +55,12 @@ Public Class OctopusTests
     <Fact>
     Public Sub ImportAppliesANewerScriptOnceAndAsksBeforeRepeating()
         Dim value = Guid.NewGuid().ToString()
-        Dim script = "-- 1.0.0.5" & vbLf & "USE gsoctopus;" & vbLf & "INSERT INTO laserguievents (Action, NewValue) VALUES ('Update', '" & value & "');" & vbLf
+        Dim script = "-- 1.0.0.5" & vbLf & "USE gsoctopus;" & vbLf & "SELECT REPEAT('x', 200000);" & vbLf & "INSERT INTO laserguievents (Action, NewValue) VALUES ('Update', '" & value & "');" & vbLf
         My.Computer.Registry.SetValue(Settings, "updatev", "1.0.0.0")
         Dim process As New OProcess
         File.WriteAllText("C:\temp_mysql\update.sql", script)
         Dim done = Answer("OK")
-        process.importDB("update.sql", True)
+        Assert.True(Task.Run(Sub() process.importDB("update.sql", True)).Wait(60000))
         Assert.Equal("Update Done", done.Result)
         Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM laserguievents WHERE NewValue = @p0", value))
         Assert.Equal("1.0.0.5", My.Computer.Registry.GetValue(Settings, "updatev", ""))
@@ -73,6 +73,10 @@ Public Class OctopusTests
         Assert.Contains("Force update?", asked.Result)
         Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM laserguievents WHERE NewValue = @p0", value))
         Assert.True(File.Exists("C:\temp_mysql\update.sql"))
+
+        Dim missing = Answer("OK")
+        process.importDB("missing.sql", True)
+        Assert.Contains("FileNotFoundException", missing.Result)
     End Sub
 
     <Fact>

@@ -55,6 +55,7 @@ Public Class OProcess
         Dim answer As MsgBoxResult
 
         'check saved version
+        If version(path) Is Nothing Then Exit Sub
         If vCompare(regver, version(path)) = True Then
             answer = MsgBox("The current databse version is more recent than the one you are going to apply." & vbLf & "Force update?", MsgBoxStyle.YesNo)
         End If
@@ -80,6 +81,8 @@ Public Class OProcess
             End With
             'Run Proccess
             cmd.Start()
+            ' The script's result output is read and dropped, so a full pipe never blocks mysql.
+            cmd.BeginOutputReadLine()
 
             ' Closing standard input gives the tool an immediate end of input, so it never waits
             ' for keyboard input.
@@ -135,21 +138,21 @@ Public Class OProcess
     ''' Get Db version from file
     ''' </summary>
     ''' <param name="filename">your file</param>
-    ''' <returns>Version</returns>
+    ''' <returns>Version, or Nothing when the file or its first line can't be read</returns>
     Private Function version(ByVal filename As String) As String
         Dim ver As String = ""
         Try
-            ' Reads the same file that importDB later runs. importDB calls this once for each
-            ' version comparison and once more to register the version.
+            ' Reads the same file that importDB later runs. importDB calls this once to check that
+            ' it can be read, once for each version comparison and once more to register it.
             Dim sr As StreamReader = New StreamReader("C:\temp_mysql\" & filename)
             ver = sr.ReadLine
             sr.Close()
             sr.Dispose()
-
+            Return ver.Substring(3, 7)
         Catch ex As Exception
             MsgBox(ex.ToString)
         End Try
-        Return ver.Substring(3, 7)
+        Return Nothing
     End Function
 
     ''' <summary>
@@ -209,6 +212,7 @@ Public Class OProcess
         End With
         'Run Proccess
         cmd.Start()
+        cmd.BeginOutputReadLine()
 
         swr = cmd.StandardInput
         swr.Close()
