@@ -402,8 +402,9 @@ Public Class OProcess
     ''' <param name="filetogz">your file</param>
     ''' <param name="gzfile">outputfile.gz</param>
     Private Sub Compress(ByVal filetogz As String, ByVal gzfile As String)
+        Dim fileToCompress As FileStream = Nothing
         Try
-            Dim fileToCompress As FileStream = New FileStream(filetogz, FileMode.Open)
+            fileToCompress = New FileStream(filetogz, FileMode.Open)
             ' The whole dump is held in memory. Its size must fit in an Integer, just under 2 GB.
             Dim rawData(CInt(fileToCompress.Length) - 1) As Byte
             fileToCompress.Read(rawData, 0, CInt(fileToCompress.Length))
@@ -420,6 +421,11 @@ Public Class OProcess
             My.Computer.FileSystem.DeleteFile(filetogz)
         Catch ex As Exception
             MsgBox(ex.Message)
+            ' ExportDB reports the export as failed instead of done.
+            Throw
+        Finally
+            ' Closes the file that was open when an error struck; closing it again does nothing.
+            If fileToCompress IsNot Nothing Then fileToCompress.Close()
         End Try
     End Sub
 End Class
