@@ -539,7 +539,7 @@ Public Class GamENHLaser
     Private Sub FanStatusUpdate(runOn As Boolean, Optional mode As Short = 1)
         Try
             If runOn Then
-                EX5.Fanmode = mode
+                EX5.FanMode = mode
                 EX5.Fan(True)
 
                 If Not _fansenabled Then

@@ -1496,7 +1496,7 @@ Public Class GamSTDLaser
         Dim pumpfailure As Boolean = False
 
         logs.Debug("Starting Pump Out", 1)
-        EX5.PumpOut()
+        EX5.Pumpout()
 
         RaiseEvent GasExchangeStatus(0, "Pumping Out Gas")
 
@@ -2062,9 +2062,7 @@ Public Class GamSTDLaser
         For i As Integer = 0 To 2
             EX5.ThyratronMes()
         Next
-        ' Visual Basic names are case-insensitive, so Thyratronmes is the same member as
-        ' ThyratronMes.
-        _thyvoltage = EX5.Thyratronmes()
+        _thyvoltage = EX5.ThyratronMes()
         Return _thyvoltage
     End Function
 
