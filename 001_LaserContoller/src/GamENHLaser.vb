@@ -154,7 +154,7 @@ Public Class GamENHLaser
     ''' Shows a message box, runs regsvr32 through cmd.exe, and ends the process with
     ''' Environment.Exit(0). It never returns to the caller.
     ''' </summary>
-    Private Sub Repearenhliblink()
+    Private Sub RepairEnhLibLink()
         MsgBox("LaserGUI has detected an issue with registration of library allowing communication with the laser " & vbLf & "We will now try to fix this by re-registering the library ")
         logs.Debug("Trying to register ExLaserLT")
         Dim p As New Process()
@@ -250,7 +250,7 @@ Public Class GamENHLaser
                         logs.Debug("Is the EX5DLL properly installed and registered? " & ex.Message)
                         ' Reached only when ExLaser cannot be created even after the files are
                         ' rewritten. The repair ends the process.
-                        Repearenhliblink()
+                        RepairEnhLibLink()
                     Else
                         logs.Debug("Error GLSt " & ex.Message)
                     End If
@@ -844,7 +844,7 @@ Public Class GamENHLaser
             End If
 
             Dim Pumpoutoldpress As Single = LaserPressure()
-            Dim PumopoutTimeout As Integer = 90
+            Dim PumpoutTimeout As Integer = 90
             Dim pumpoutfailed As Boolean = False
             logs.Debug("Starting Pump Out")
             EX5.Pumpout()
@@ -853,33 +853,33 @@ Public Class GamENHLaser
 
             ' Pump-out ends at the first of three events: pressure at or below the minimum, a
             ' failed drop check, or 90 one-second steps.
-            While Not pumpoutfailed And LaserPressure() > SetedPartialGasExchangeMinVal And 0 < PumopoutTimeout
+            While Not pumpoutfailed And LaserPressure() > SetedPartialGasExchangeMinVal And 0 < PumpoutTimeout
                 Threading.Thread.Sleep(1000)
                 ' The drop check runs only when the countdown is even (90, 88, ...), so every 2 s
                 ' with the first check after 1 s. Pressure must have fallen since the previous
                 ' check; no drop sets the failure flag and ends the loop.
-                If PumopoutTimeout Mod 2 = 0 Then
+                If PumpoutTimeout Mod 2 = 0 Then
                     logs.Debug("Old Pressure " & Pumpoutoldpress.ToString & " Torr, New Pressure " & LaserPressure.ToString & " Torr")
                     If LaserPressure() >= Pumpoutoldpress Then
                         pumpoutfailed = True
                         logs.Debug("Pressure is NOT decreasing correctly")
-                        RaiseEvent GasExchangeStatus(3, "Pressure is NOT decreasing correctly, End in " + PumopoutTimeout.ToString + " Seconds")
+                        RaiseEvent GasExchangeStatus(3, "Pressure is NOT decreasing correctly, End in " + PumpoutTimeout.ToString + " Seconds")
 
                     Else
                         logs.Debug("Pressure is decreasing correctly", 1)
                         Pumpoutoldpress = LaserPressure()
-                        RaiseEvent GasExchangeStatus(3, "Pressure is decreasing correctly, End in " + PumopoutTimeout.ToString + " Seconds")
+                        RaiseEvent GasExchangeStatus(3, "Pressure is decreasing correctly, End in " + PumpoutTimeout.ToString + " Seconds")
                     End If
                 End If
-                PumopoutTimeout = PumopoutTimeout - 1
-                logs.Debug("Timout " & PumopoutTimeout.ToString & " Seconds", 1)
+                PumpoutTimeout = PumpoutTimeout - 1
+                logs.Debug("Timout " & PumpoutTimeout.ToString & " Seconds", 1)
 
             End While
 
             ' Reached whenever pressure is still above the minimum after the loop. Valves are
             ' closed before the question is shown. A Yes pumps for 16 one-second steps (0 To 15)
             ' and then closes the valves again.
-            If 0 <= PumopoutTimeout And LaserPressure() > SetedPartialGasExchangeMinVal Then
+            If 0 <= PumpoutTimeout And LaserPressure() > SetedPartialGasExchangeMinVal Then
                 EX5.AllClose()
                 logs.Debug("Pressure is above " + SetedPartialGasExchangeMinVal.ToString + " suggest pumpout for more 15 sec", 1)
                 Dim result As MsgBoxResult = MsgBox("The current chamber pressure " & LaserPressure.ToString & " is above the set minimal pressure of " & SetedPartialGasExchangeMinVal.ToString & vbNewLine & " Would you like to pump out for 15 more seconds? ", MsgBoxStyle.YesNo)
@@ -892,13 +892,13 @@ Public Class GamENHLaser
                     Next
                     EX5.AllClose()
                 Else
-                    PumopoutTimeout = -1
+                    PumpoutTimeout = -1
                 End If
 
             End If
             ' A second, separate offer, asked again whenever pressure is still above the minimum
-            ' after a Yes to the first one; a No set PumopoutTimeout to -1.
-            If 0 <= PumopoutTimeout And LaserPressure() > SetedPartialGasExchangeMinVal Then
+            ' after a Yes to the first one; a No set PumpoutTimeout to -1.
+            If 0 <= PumpoutTimeout And LaserPressure() > SetedPartialGasExchangeMinVal Then
                 EX5.AllClose()
                 logs.Debug("Pressure is above 1600 suggest pumpout for more 15 sec", 1)
                 Dim result As MsgBoxResult = MsgBox("The current chamber pressure " & LaserPressure.ToString & " is above the set minimal pressure of " & SetedPartialGasExchangeMinVal.ToString & vbNewLine & " Would you like to pump out for another 15 seconds? ", MsgBoxStyle.YesNo)
@@ -1131,35 +1131,35 @@ Public Class GamENHLaser
 
 
         Dim Pumpoutoldpress As Single = LaserPressure()
-        Dim PumopoutTimeout As Integer = 90
+        Dim PumpoutTimeout As Integer = 90
         Dim pumpoutfailed As Boolean = False
         logs.Debug("Starting Pump Out", 1)
         EX5.Pumpout()
         RaiseEvent GasExchangeStatus(1, "Pumping Out Gas")
         logs.Debug("Pump Out Started")
 
-        While Not pumpoutfailed And LaserPressure() > SetedPartialGasExchangeMinVal And 0 < PumopoutTimeout
+        While Not pumpoutfailed And LaserPressure() > SetedPartialGasExchangeMinVal And 0 < PumpoutTimeout
 
             Threading.Thread.Sleep(1000)
-            If PumopoutTimeout Mod 2 = 0 Then
+            If PumpoutTimeout Mod 2 = 0 Then
                 logs.Debug("Old Pressure " & Pumpoutoldpress.ToString & " Torr, New Pressure " & LaserPressure.ToString & " Torr")
                 If LaserPressure() >= Pumpoutoldpress Then
                     pumpoutfailed = True
                     logs.Debug("Pressure is NOT decreasing correctly")
-                    RaiseEvent GasExchangeStatus(1, "Pressure is NOT decreasing correctly, End in " + PumopoutTimeout.ToString + " Seconds")
+                    RaiseEvent GasExchangeStatus(1, "Pressure is NOT decreasing correctly, End in " + PumpoutTimeout.ToString + " Seconds")
 
                 Else
                     logs.Debug("Pressure is decreasing correctly", 1)
                     Pumpoutoldpress = LaserPressure()
-                    RaiseEvent GasExchangeStatus(1, "Pressure is decreasing correctly, End in " + PumopoutTimeout.ToString + " Seconds")
+                    RaiseEvent GasExchangeStatus(1, "Pressure is decreasing correctly, End in " + PumpoutTimeout.ToString + " Seconds")
                 End If
             End If
-            PumopoutTimeout = PumopoutTimeout - 1
-            logs.Debug("Timout " & PumopoutTimeout.ToString & " Seconds", 1)
+            PumpoutTimeout = PumpoutTimeout - 1
+            logs.Debug("Timout " & PumpoutTimeout.ToString & " Seconds", 1)
 
         End While
 
-        If 0 <= PumopoutTimeout And LaserPressure() > SetedPartialGasExchangeMinVal Then
+        If 0 <= PumpoutTimeout And LaserPressure() > SetedPartialGasExchangeMinVal Then
             EX5.AllClose()
             logs.Debug("Pressure is above " + SetedPartialGasExchangeMinVal.ToString + " suggest pumpout for more 15 sec")
             Dim result As MsgBoxResult = MsgBox("The current chamber pressure " & LaserPressure.ToString & " is above the set minimal pressure of " & SetedPartialGasExchangeMinVal.ToString & vbNewLine & " Would you like to pump out for 15 more seconds? ", MsgBoxStyle.YesNo)
@@ -1172,11 +1172,11 @@ Public Class GamENHLaser
                 Next
                 EX5.AllClose()
             Else
-                PumopoutTimeout = -1
+                PumpoutTimeout = -1
             End If
 
         End If
-        If 0 <= PumopoutTimeout And LaserPressure() > SetedPartialGasExchangeMinVal Then
+        If 0 <= PumpoutTimeout And LaserPressure() > SetedPartialGasExchangeMinVal Then
             EX5.AllClose()
             logs.Debug("Pressure is above 1600 suggest pumpout for more 15 sec")
             Dim result As MsgBoxResult = MsgBox("The current chamber pressure " & LaserPressure.ToString & " is above the set minimal pressure of " & SetedPartialGasExchangeMinVal.ToString & vbNewLine & " Would you like to pump out for another 15 seconds? ", MsgBoxStyle.YesNo)
@@ -1367,7 +1367,7 @@ Public Class GamENHLaser
         End If
 
         Dim Pumpoutoldpress As Single = LaserPressure()
-        Dim PumopoutTimeout As Integer = 90
+        Dim PumpoutTimeout As Integer = 90
         Dim pumpoutfailed As Boolean = False
 
         logs.Debug("Starting Pump Out", 1)
@@ -1375,41 +1375,41 @@ Public Class GamENHLaser
         RaiseEvent GasExchangeStatus(0, "Pumping Out Gas")
         logs.Debug("Pump Out Started")
 
-        While Not pumpoutfailed And LaserPressure() > SetedTotalGasExchangeMinVal And 0 < PumopoutTimeout
+        While Not pumpoutfailed And LaserPressure() > SetedTotalGasExchangeMinVal And 0 < PumpoutTimeout
             Threading.Thread.Sleep(1000)
-            If PumopoutTimeout Mod 2 = 0 Then
+            If PumpoutTimeout Mod 2 = 0 Then
 
                 logs.Debug("Old Pressure " & Pumpoutoldpress.ToString & " Torr, New Pressure " & LaserPressure.ToString & " Torr")
                 If LaserPressure() >= Pumpoutoldpress Then
                     pumpoutfailed = True
                     logs.Debug("Pressure is NOT decreasing correctly")
-                    RaiseEvent GasExchangeStatus(0, "Pressure is NOT decreasing correctly, End in " + PumopoutTimeout.ToString + " Seconds")
+                    RaiseEvent GasExchangeStatus(0, "Pressure is NOT decreasing correctly, End in " + PumpoutTimeout.ToString + " Seconds")
                 Else
                     logs.Debug("Pressure is decreasing correctly", 1)
                     Pumpoutoldpress = LaserPressure()
-                    RaiseEvent GasExchangeStatus(0, "Pressure is decreasing correctly, End in " + PumopoutTimeout.ToString + " Seconds")
+                    RaiseEvent GasExchangeStatus(0, "Pressure is decreasing correctly, End in " + PumpoutTimeout.ToString + " Seconds")
                 End If
             End If
-            PumopoutTimeout = PumopoutTimeout - 1
-            logs.Debug("Timout " & PumopoutTimeout.ToString & " Seconds", 0)
+            PumpoutTimeout = PumpoutTimeout - 1
+            logs.Debug("Timout " & PumpoutTimeout.ToString & " Seconds", 0)
         End While
 
         ' In a total exchange, reaching the minimum does not end pumping. It continues for the
         ' rest of the countdown, capped at 15 s. Example: minimum reached with 70 s left pumps 15
         ' s more; with 10 s left, 10 s more. When the loop ended by timeout the countdown is 0 and
         ' no time is added.
-        If 15 < PumopoutTimeout And pumpoutfailed = False Then
+        If 15 < PumpoutTimeout And pumpoutfailed = False Then
             logs.Debug("Pressure is below " & SetedTotalGasExchangeMinVal & ", Timout reduced to 15 Seconds", 0)
-            PumopoutTimeout = 15
+            PumpoutTimeout = 15
         End If
 
         If pumpoutfailed = False Then
-            While 0 < PumopoutTimeout
+            While 0 < PumpoutTimeout
                 Threading.Thread.Sleep(1000)
 
-                PumopoutTimeout = PumopoutTimeout - 1
-                logs.Debug("Finish in " & PumopoutTimeout.ToString + " Seconds", 0)
-                RaiseEvent GasExchangeStatus(0, "Finalize Pumping Out Gas, please wait " + PumopoutTimeout.ToString + " seconds")
+                PumpoutTimeout = PumpoutTimeout - 1
+                logs.Debug("Finish in " & PumpoutTimeout.ToString + " Seconds", 0)
+                RaiseEvent GasExchangeStatus(0, "Finalize Pumping Out Gas, please wait " + PumpoutTimeout.ToString + " seconds")
 
             End While
         Else
@@ -1587,7 +1587,7 @@ Public Class GamENHLaser
     ''' method is entered.
     ''' </summary>
     Private Sub pumpoutgasto(ByVal press As Integer)
-        Dim n As Integer = 360
+        Dim timeout As Integer = 360
         Dim pumpoutfailed As Boolean = False
         Dim FintPress As Integer
         FintPress = press
@@ -1596,26 +1596,26 @@ Public Class GamENHLaser
         EX5.Pumpout()
         RaiseEvent GasExchangeStatus(4, "Pumping Out Gas")
         logs.Debug("Pump Out Started")
-        ' 360 steps of 250 ms give a 90 s limit, and n / 4 converts the remaining steps to
+        ' 360 steps of 250 ms give a 90 s limit, and timeout / 4 converts the remaining steps to
         ' seconds.
-        While Not pumpoutfailed And LaserPressure() > FintPress And 0 < n
+        While Not pumpoutfailed And LaserPressure() > FintPress And 0 < timeout
             System.Threading.Thread.Sleep(250)
             ' The drop check runs on every second step, that is every 500 ms, against the pressure
             ' at the previous check.
-            If n Mod 2 = 0 Then
+            If timeout Mod 2 = 0 Then
                 logs.Debug("Old Pressure " & oldpress.ToString & " Torr, New Pressure " & LaserPressure.ToString & " Torr")
                 If LaserPressure() >= oldpress Then
                     pumpoutfailed = True
                     logs.Debug("Pressure is NOT decreasing correctly")
-                    RaiseEvent GasExchangeStatus(4, "Pressure is NOT decreasing correctly, End in " + (n / 4).ToString + " Seconds")
+                    RaiseEvent GasExchangeStatus(4, "Pressure is NOT decreasing correctly, End in " + (timeout / 4).ToString + " Seconds")
                 Else
                     logs.Debug("Pressure is decreasing correctly", 1)
                     oldpress = LaserPressure()
-                    RaiseEvent GasExchangeStatus(4, "Pressure is decreasing correctly, End in " + (n / 4).ToString + " Seconds")
+                    RaiseEvent GasExchangeStatus(4, "Pressure is decreasing correctly, End in " + (timeout / 4).ToString + " Seconds")
                 End If
-                logs.Debug("Timout " & (n / 4).ToString & " Seconds", 1)
+                logs.Debug("Timout " & (timeout / 4).ToString & " Seconds", 1)
             End If
-            n = n - 1
+            timeout = timeout - 1
         End While
 
         EX5.AllClose()

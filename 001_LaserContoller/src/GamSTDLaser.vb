@@ -145,7 +145,7 @@ Public Class GamSTDLaser
     ''' stdin lets cmd exit after the one command. Stderr is read to the end before WaitForExit so a
     ''' full error pipe cannot stall the wait.
     ''' </summary>
-    Private Sub Repearestdliblink()
+    Private Sub RepairStdLibLink()
 
         MsgBox("LaserGUI has detected an issue with registration of library allowing communication with the laser " & vbLf &
                "We will now try to fix this by re-registering the library ")
@@ -252,7 +252,7 @@ Public Class GamSTDLaser
 
                     If EX5 Is Nothing Then
                         logs.Debug("Is the EX5DLL properly installed and registered? " & e.Message)
-                        Repearestdliblink()
+                        RepairStdLibLink()
                     Else
                         logs.Debug("Error GLSt " & e.Message)
                     End If

@@ -40,7 +40,7 @@ Public Class HardwareLaser
     Private ThyrVal As Double = 0.0
     Private TwelveVTestVal As Double = 0.0
     Private BlowerReprateVal As Integer = 0
-    Private MasuredEnergyVal As Single = 0.0
+    Private MeasuredEnergyVal As Single = 0.0
 
     Private LaserRunningReady As Boolean = False
     Public Event BlowerUGSStatus(ByVal st As Short)
@@ -361,13 +361,13 @@ Public Class HardwareLaser
     Public Function MeasuredEnergy() As Single
 
         If LASERREF = "STD" Then
-            MasuredEnergyVal = GamSTDLaser.GetInstance.MeasuredEnergy()
+            MeasuredEnergyVal = GamSTDLaser.GetInstance.MeasuredEnergy()
         ElseIf LASERREF = "ENH" Then
-            MasuredEnergyVal = GamENHLaser.GetInstance.MeasuredEnergy()
+            MeasuredEnergyVal = GamENHLaser.GetInstance.MeasuredEnergy()
         Else
 
         End If
-        Return MasuredEnergyVal
+        Return MeasuredEnergyVal
     End Function
 
     Public Function IsLaserRunningReady() As Boolean
@@ -476,11 +476,11 @@ Public Class HardwareLaser
     ''' The exchange type and message are passed through unchanged from whichever vendor class
     ''' raised them.
     ''' </summary>
-    Protected Sub STDGasExchageSlot(ByVal ExchangeType As Integer, ByVal message As String) Handles STDi.GasExchangeStatus
+    Protected Sub STDGasExchangeSlot(ByVal ExchangeType As Integer, ByVal message As String) Handles STDi.GasExchangeStatus
         RaiseEvent GasExchangeStatus(ExchangeType, message)
     End Sub
 
-    Protected Sub ENHGasExchageSlot(ByVal ExchangeType As Integer, ByVal message As String) Handles ENHi.GasExchangeStatus
+    Protected Sub ENHGasExchangeSlot(ByVal ExchangeType As Integer, ByVal message As String) Handles ENHi.GasExchangeStatus
         RaiseEvent GasExchangeStatus(ExchangeType, message)
     End Sub
 
