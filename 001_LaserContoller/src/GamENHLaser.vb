@@ -90,8 +90,7 @@ Public Class GamENHLaser
 
             ' Append False truncates, so the file ends up holding exactly this text with no
             ' newline.
-            Dim sw2 As New StreamWriter("Paramdata", False)
-            Using sw2
+            Using sw2 As New StreamWriter("Paramdata", False)
                 sw2.Write("28,0,0,4")
             End Using
 
@@ -135,8 +134,7 @@ Public Class GamENHLaser
                 File.Create("Typedata").Dispose()
             End If
 
-            Dim sw2 As New StreamWriter("Typedata", False)
-            Using sw2
+            Using sw2 As New StreamWriter("Typedata", False)
                 sw2.Write("63,2")
             End Using
 
@@ -458,7 +456,7 @@ Public Class GamENHLaser
         Dim PulseDistance As Double = 0.8
         Try
             MarkingSpeed = 1000 * Convert.ToDouble(Registry.REG_GetValue("Marking", "MarkingSpeed", "0.16", True))
-            logs.Debug("MarkingSpeed " & CStr(MarkingSpeed / 1000).ToString())
+            logs.Debug("MarkingSpeed " & MarkingSpeed / 1000)
             PulseDistance = Convert.ToDouble(Registry.REG_GetValue("Marking", "PulseDistance", "0.8", True))
             logs.Debug("PulseDistance " & PulseDistance.ToString())
         Catch e As Exception
@@ -1548,7 +1546,7 @@ Public Class GamENHLaser
     ''' Shared by every gas operation. It is set before each worker starts, and cleared when a
     ''' worker finishes or aborts itself, or when a stop or abort method ends it.
     ''' </summary>
-    Dim gasexchanging As Object = False
+    Dim gasexchanging As Boolean = False
     Public Function gazexchangerunning() As Boolean
         Return gasexchanging
     End Function
@@ -1589,8 +1587,6 @@ Public Class GamENHLaser
     Private Sub pumpoutgasto(ByVal press As Integer)
         Dim timeout As Integer = 360
         Dim pumpoutfailed As Boolean = False
-        Dim FintPress As Integer
-        FintPress = press
         Dim oldpress As Single = LaserPressure()
         gasexchanging = True
         EX5.Pumpout()
@@ -1598,7 +1594,7 @@ Public Class GamENHLaser
         logs.Debug("Pump Out Started")
         ' 360 steps of 250 ms give a 90 s limit, and timeout / 4 converts the remaining steps to
         ' seconds.
-        While Not pumpoutfailed And LaserPressure() > FintPress And 0 < timeout
+        While Not pumpoutfailed And LaserPressure() > press And 0 < timeout
             System.Threading.Thread.Sleep(250)
             ' The drop check runs on every second step, that is every 500 ms, against the pressure
             ' at the previous check.
@@ -1667,7 +1663,6 @@ Public Class GamENHLaser
     Private Sub fillgasto(ByVal press As Integer)
 
         gasexchanging = True
-        Dim FintPress As Integer = press
         ' Length in ms of the first fine-fill pulse, used before any rate has been measured.
         Dim FillTime As Integer = 500
         Dim oldpress As Single = LaserPressure()
@@ -1676,15 +1671,15 @@ Public Class GamENHLaser
 
         ' Targets above 4480 Torr skip filling entirely. The method still clears the running flag
         ' and reports -1 as if finished.
-        If FintPress <= 4480 Then
-            logs.Debug("Filling Premix... to 90% = " & FintPress - FintPress / 100 * 10, 1)
+        If press <= 4480 Then
+            logs.Debug("Filling Premix... to 90% = " & press - press / 100 * 10, 1)
             Dim prefillfailed As Boolean = False
             oldpress = LaserPressure()
             Try
                 EX5.PremixFill()
                 ' Coarse fill to 90 % of the target, checked every 500 ms. Example: a 3000 Torr
                 ' target fills continuously up to 2700 Torr.
-                While Not prefillfailed And LaserPressure() < FintPress - FintPress / 100 * 10
+                While Not prefillfailed And LaserPressure() < press - press / 100 * 10
                     Threading.Thread.Sleep(500)
 
 
@@ -1715,7 +1710,7 @@ Public Class GamENHLaser
                 EX5.AllClose()
             End Try
             Try
-                While LaserPressure() < FintPress
+                While LaserPressure() < press
 
                     RaiseEvent GasExchangeStatus(5, "Presision Premix fill timing " + (FillTime / 1000).ToString + " Seconds, please wait")
                     ' The pulse is split into 10 ms sleeps so the valve can close as soon as
@@ -1741,7 +1736,7 @@ Public Class GamENHLaser
 
                     Threading.Thread.Sleep(4000)
                     Dim difference As Double = LaserPressure() - oldpress
-                    Dim remining As Double = FintPress - LaserPressure()
+                    Dim remining As Double = press - LaserPressure()
                     Dim x As Double = difference / FillTime
                     FillTime = remining / x
                     ' The estimate comes out negative when pressure fell during the last step, and

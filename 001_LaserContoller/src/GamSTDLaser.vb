@@ -459,7 +459,7 @@ Public Class GamSTDLaser
 
         Try
             newSpeed = 1000 * Convert.ToDouble(Registry.REG_GetValue("Marking", "MarkingSpeed", "0.16", True))
-            logs.Debug(("MarkingSpeed " & newSpeed / 1000).ToString())
+            logs.Debug("MarkingSpeed " & newSpeed / 1000)
             PulseDistance = Convert.ToDouble(Registry.REG_GetValue("Marking", "PulseDistance", "0.8", True))
             logs.Debug("PulseDistance " & PulseDistance.ToString())
         Catch e As Exception
@@ -701,7 +701,7 @@ Public Class GamSTDLaser
     ''' otherwise the field is Nothing.
     ''' </summary>
     Private gasthreepartialexchangetrd, gassinglepartialexchangetrd, gasautorefilltrd As Thread
-    Private gasexchanging = False
+    Private gasexchanging As Boolean = False
 #End Region
 
 #Region "Gas Auto Three Prefill"

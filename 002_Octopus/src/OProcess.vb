@@ -362,9 +362,7 @@ Public Class OProcess
     ''' </summary>
     ''' <returns>yyyy_MM_dd_HH_mm_ss_fff</returns>
     Private Function TimeNow() As String
-        Dim NowTime As DateTime = DateTime.Now
-        Dim timeForBackup As String = NowTime.ToString("yyyy_MM_dd_HH_mm_ss_fff")
-        Return timeForBackup
+        Return DateTime.Now.ToString("yyyy_MM_dd_HH_mm_ss_fff")
     End Function
 
     ''' <summary>

@@ -5,22 +5,18 @@ Public Class QueryBuilder
     Private Function TimeNow() As String
         ' A 24-hour, zero-padded local time in the literal form MySQL DATETIME accepts, e.g.
         ' 14:05:09 after the date.
-        Dim vdate = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
-        Return vdate
+        Return DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
     End Function
     Private Function RegTotalPulseCount() As String
         ' GetValue gives Nothing if the key or value is absent, which ends up as an empty
         ' ShotsCounts literal rather than an error.
-        Dim vRegTotalPulseCount = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\GEMScriptor\Hardware", "TotalPulseCount", Nothing)
-        Return vRegTotalPulseCount
+        Return My.Computer.Registry.GetValue("HKEY_CURRENT_USER\GEMScriptor\Hardware", "TotalPulseCount", Nothing)
     End Function
     Private Function MachineID() As String
-        Dim vMachineId = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\GEMScriptor\Administration", "MachineNumber", Nothing)
-        Return vMachineId
+        Return My.Computer.Registry.GetValue("HKEY_CURRENT_USER\GEMScriptor\Administration", "MachineNumber", Nothing)
     End Function
 	Private Function Version() As String
-        Dim vVersion = "1.0.0.0(" & My.Application.Info.Version.ToString & ")"
-        Return vVersion
+        Return "1.0.0.0(" & My.Application.Info.Version.ToString & ")"
     End Function
     ''' <summary>
     ''' Backslashes are doubled because MySQL treats them as escapes inside quoted literals, and
@@ -40,7 +36,7 @@ Public Class QueryBuilder
 
         ' On a failed write the statement is kept with a trailing semicolon, so the recovery file
         ' can be replayed as a script.
-        If NOT CBool(WriteDB.Exec(strSqlQuery)) then
+        If NOT WriteDB.Exec(strSqlQuery) then
             bdofile.writeSQL(strSqlQuery & ";")
         End If
 
@@ -50,7 +46,7 @@ Public Class QueryBuilder
         Dim strSqlQuery As String
         strSqlQuery = "insert into measuredcavitypressure (Action, NewValue, ShotsCounts, LogDateTime, MachineId, SWVersion, User) values ('MeasuredCavityPressure','" & SqlText(value) & "','" & RegTotalPulseCount() & "','" & TimeNow() & "','" & MachineID() & "','" & Version() & "','Octopus(LaserGUI)')"
 
-        If NOT CBool(WriteDB.Exec(strSqlQuery)) then
+        If NOT WriteDB.Exec(strSqlQuery) then
             bdofile.writeSQL(strSqlQuery & ";")
         End If
 
@@ -60,7 +56,7 @@ Public Class QueryBuilder
         Dim strSqlQuery As String
         strSqlQuery = "insert into measuredlasertemperature (Action, NewValue, ShotsCounts, LogDateTime, MachineId, SWVersion, User) values ('MeasuredLaserTemperature','" & SqlText(value) & "','" & RegTotalPulseCount() & "','" & TimeNow() & "','" & MachineID() & "','" & Version() & "','Octopus(LaserGUI)')"
 
-        If NOT CBool(WriteDB.Exec(strSqlQuery)) then
+        If NOT WriteDB.Exec(strSqlQuery) then
             bdofile.writeSQL(strSqlQuery & ";")
         End If
 
@@ -70,7 +66,7 @@ Public Class QueryBuilder
         Dim strSqlQuery As String
         strSqlQuery = "insert into measuredthyratronvoltage (Action, NewValue, ShotsCounts, LogDateTime, MachineId, SWVersion, User) values ('MeasuredThyratronVoltage','" & SqlText(value) & "','" & RegTotalPulseCount() & "','" & TimeNow() & "','" & MachineID() & "','" & Version() & "','Octopus(LaserGUI)')"
 
-        If NOT CBool(WriteDB.Exec(strSqlQuery)) then
+        If NOT WriteDB.Exec(strSqlQuery) then
             bdofile.writeSQL(strSqlQuery & ";")
         End If
 
@@ -99,7 +95,7 @@ Public Class QueryBuilder
         value = value.Replace("'", "")
         strSqlQuery = "insert into laserguievents (Action, NewValue, ShotsCounts, LogDateTime, MachineId, SWVersion, User) values ('LaserGuiEvents','" & SqlText(value) & "','" & RegTotalPulseCount() & "','" & TimeNow() & "','" & MachineID() & "','" & Version() & "','Octopus(LaserGUI)')"
 
-        If NOT CBool(WriteDB.Exec(strSqlQuery)) then
+        If NOT WriteDB.Exec(strSqlQuery) then
             bdofile.writeSQL(strSqlQuery & ";")
         End If
 
@@ -109,7 +105,7 @@ Public Class QueryBuilder
         Dim strSqlQuery As String
         strSqlQuery = "insert into partialgasreplacement (Action, NewValue, ShotsCounts, LogDateTime, MachineId, SWVersion, User) values ('PartialGasReplacement','" & SqlText(value) & "','" & RegTotalPulseCount() & "','" & TimeNow() & "','" & MachineID() & "','" & Version() & "','Octopus(LaserGUI)')"
 
-        If NOT CBool(WriteDB.Exec(strSqlQuery)) then
+        If NOT WriteDB.Exec(strSqlQuery) then
             bdofile.writeSQL(strSqlQuery & ";")
         End If
 
@@ -123,7 +119,7 @@ Public Class QueryBuilder
         Dim strSqlQuery As String
         strSqlQuery = "insert into measuredhighvoltage (Action, NewValue, ShotsCounts, LogDateTime, MachineId, SWVersion, User) values ('MeasuredHighVoltage','" & SqlText(value) & "','" & RegTotalPulseCount() & "','" & TimeNow() & "','" & MachineID() & "','" & Version() & "','Octopus(LaserGUI)')"
 
-        If NOT CBool(WriteDB.Exec(strSqlQuery)) then
+        If NOT WriteDB.Exec(strSqlQuery) then
             bdofile.writeSQL(strSqlQuery & ";")
         End If
 
@@ -143,10 +139,10 @@ Public Class QueryBuilder
 
         ' Each insert is tried and recovered on its own, so one can be saved while the other lands
         ' in the recovery file.
-        If NOT CBool(WriteDB.Exec(strSqlQuery)) then
+        If NOT WriteDB.Exec(strSqlQuery) then
             bdofile.writeSQL(strSqlQuery & ";")
         End If
-        If NOT CBool(WriteDB.Exec(strSqlQueryDetail)) then
+        If NOT WriteDB.Exec(strSqlQueryDetail) then
             bdofile.writeSQL(strSqlQueryDetail & ";")
         End If
     End Sub
@@ -155,7 +151,7 @@ Public Class QueryBuilder
         Dim strSqlQuery As String
         strSqlQuery = "insert into measuredenergy (Action, NewValue, ShotsCounts, PgrCount, HighVoltage, LogDateTime, MachineId, SWVersion, User) values ('MeasuredEnergy','" & SqlText(value) & "','" & RegTotalPulseCount() & "','" & SqlText(PgrCount) & "','" & SqlText(Voltage) & "','" & TimeNow() & "','" & MachineID() & "','" & Version() & "','Octopus(LaserGUI)/" & SqlText(User) & "')"
 
-        If NOT CBool(WriteDB.Exec(strSqlQuery)) then
+        If NOT WriteDB.Exec(strSqlQuery) then
             bdofile.writeSQL(strSqlQuery & ";")
         End If
 
@@ -173,7 +169,7 @@ Public Class QueryBuilder
         Dim vDBRecovery As String
         vDBRecovery = "insert into laserguievents (Action, NewValue, ShotsCounts, LogDateTime, MachineId, SWVersion, User) values ('LaserGuiEvents','Testing Connection Success, importing DB Recovery File','" & RegTotalPulseCount() & "','" & TimeNow() & "','" & MachineID() & "','" & Version() & "','Octopus(LaserGUI)')"
 
-        Return CBool(WriteDB.Exec(vDBRecovery))
+        Return WriteDB.Exec(vDBRecovery)
     End Function
 
 
