@@ -237,7 +237,7 @@ Public Class GamENHLaser
                 CheckTypedata()
                 CheckParamData()
                 Try
-                    '4. redeclare laser
+                    'redeclare laser
                     If EX5 Is Nothing Then
                         EX5 = New ExLaser()
                     End If

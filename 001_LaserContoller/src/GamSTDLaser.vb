@@ -929,7 +929,6 @@ Public Class GamSTDLaser
 
             System.Threading.Thread.Sleep(1000)
 
-            ' Part 2
             RaiseEvent GasExchangeStatus(3, "Start Filling Premix")
             logs.Debug("Start Filling Premix")
 
@@ -1287,7 +1286,6 @@ Public Class GamSTDLaser
 
         System.Threading.Thread.Sleep(1000)
 
-        ' Part 2
         RaiseEvent GasExchangeStatus(1, "Start Filling Premix")
         logs.Debug("Start Filling Premix")
 
@@ -1565,7 +1563,6 @@ Public Class GamSTDLaser
 
         System.Threading.Thread.Sleep(1000)
 
-        ' Part 2
         RaiseEvent GasExchangeStatus(0, "Start Filling Premix")
         logs.Debug("Start Filling Premix")
 
