@@ -22,6 +22,10 @@ Module Program
         WaitFor(Function() Not laser.IsLaserRunningReady())
         laser.PowerOff()
         Console.WriteLine("Laser stopped and powered off.")
+        ' Mono saves a changed registry key 3 s after the change and again as the process ends, and
+        ' the two saves can collide. Waiting out that delay after the last settings writes of the
+        ' stop lets the process end cleanly.
+        Threading.Thread.Sleep(4000)
     End Sub
 
     Private Sub WaitFor(ByVal condition As Func(Of Boolean))
